@@ -1243,7 +1243,7 @@ Public Class GoogleCalendar
                                 ' last day, so one day is taken off here. A one-day event
                                 ' therefore ends up with bisDatum equal to vonDatum. The fixed
                                 ' times 06:00 and 22:00 stand in for the whole day.
-                                Dim MyDate As Date = DateAdd(DateInterval.Day, -1, ev.End.Date)
+                                Dim MyDate As Date = DateAdd(DateInterval.Day, -1, CDate(ev.End.Date))
                                 MyAccessInsertCommand.Parameters.AddWithValue("@bisDatum", MyDate)
                                 Dim MyDateEnde As DateTime = New DateTime(1899, 12, 30, 22, 0, 0)
                                 MyAccessInsertCommand.Parameters.AddWithValue("@bisZeit", OleDbType.DBTime).Value = MyDateEnde
@@ -1764,7 +1764,7 @@ Public Class GoogleCalendar
                             Dim MyDateEnde As DateTime = New DateTime(1899, 12, 30, ev.End.DateTime.Value.Hour, ev.End.DateTime.Value.Minute, ev.End.DateTime.Value.Second)
                             MySqlInsertCommand.Parameters.AddWithValue("@bisZeit", MyDateEnde)
                         Else
-                            Dim MyDate As Date = DateAdd(DateInterval.Day, -1, ev.End.Date)
+                            Dim MyDate As Date = DateAdd(DateInterval.Day, -1, CDate(ev.End.Date))
                             MySqlInsertCommand.Parameters.AddWithValue("@bisDatum", MyDate)
                             Dim MyDateEnde As DateTime = New DateTime(1899, 12, 30, 22, 0, 0)
                             MySqlInsertCommand.Parameters.AddWithValue("@bisZeit", MyDateEnde)
