@@ -11,7 +11,7 @@ export RUN=${RUN:-$ROOT/run}
 export GOOGLE_PORT=${GOOGLE_PORT:-3128}
 PACKAGES=${NUGET_PACKAGES:-$HOME/.nuget/packages}
 # The programs run with their own HOME, in which the stand-in CA is trusted.
-export PROGRAM_HOME=$RUN/home MONO_IOMAP=all GOOGLE_CA=$RUN/google/ca.pem
+export PROGRAM_HOME=$RUN/home MONO_IOMAP=all GOOGLE_CA=$RUN/google/ca.pem MONO_EVENTLOG_TYPE=local:$RUN/eventlog
 export https_proxy=http://127.0.0.1:$GOOGLE_PORT no_proxy=127.0.0.1,localhost
 export PATH=$ROOT/stubs/browser:$PATH
 export DISPLAY=${DISPLAY:-:99}

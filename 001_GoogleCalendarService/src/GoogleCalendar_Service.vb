@@ -113,7 +113,8 @@ Public Class GoogleCalendar_Service
     Dim MonthsToSync As Integer = 12
 
     ''' <summary>
-    ''' Set on Google or token errors. While True, GetRefreshToken_* skips the Add and Delete steps.
+    ''' Set on Google or token errors. While True, GetRefreshToken_* skips the Add and Delete steps
+    ''' of the current account; it is cleared before each account's steps.
     ''' </summary>
     Dim skipGoogleAccount As Boolean = False
 
@@ -266,8 +267,9 @@ Public Class GoogleCalendar_Service
                         ' Order matters here. GetEvents_Access stamps this run's SyncTime on every
                         ' row whose Google event it sees. DeleteLonleyPN_Calendar_Access runs last
                         ' and unlinks linked future rows that did not get that stamp. Once
-                        ' skipGoogleAccount is set by a Google or token error, the remaining steps
-                        ' are not run.
+                        ' skipGoogleAccount is set by a Google or token error, the account's
+                        ' remaining steps are not run.
+                        skipGoogleAccount = False
                         GetEvents_Access(MitNr, Cal_ID, SyncTime, StartTime)
                         If skipGoogleAccount = False Then AddEventFromPN_Calendar_Access(MitNr, Cal_ID, SyncTime)
                         If skipGoogleAccount = False Then DeleteEventFromPN_Calendar_Access(MitNr, Cal_ID, SyncTime)
@@ -317,6 +319,7 @@ Public Class GoogleCalendar_Service
                         Dim StartTime As DateTime = Now.AddDays(-1)
                         Me.Msg = "Mitarbeiter: " & MitNr & " mit dem Konto: " & Cal_ID & " wird synchronisiert"
                         PipeClient_Send()
+                        skipGoogleAccount = False
                         GetEvents_MySql(MitNr, Cal_ID, SyncTime, StartTime)
                         If skipGoogleAccount = False Then AddEventFromPN_Calendar_MySql(MitNr, Cal_ID, SyncTime)
                         If skipGoogleAccount = False Then DeleteEventFromPN_Calendar_MySql(MitNr, Cal_ID, SyncTime)
@@ -1611,6 +1614,10 @@ Public Class GoogleCalendar_Service
                 ' Must run once per process; a second call would add the same columns again and
                 ' fail.
                 Me.CreateOutputTable()
+                ' PipeServer takes the interval labels; under Mono its message mode fails inside it.
+                PipeServer.owner = Me
+                PipeServer.pipeName = "Pipe_PN_CalendarService_Intervall"
+                Task.Run(AddressOf PipeServer.createPipeServer)
                 scopes.Add(CalendarService.Scope.Calendar)
                 OAUth2Credential = Nothing
                 ThreadPool.QueueUserWorkItem(AddressOf ServiceWorkerThread)

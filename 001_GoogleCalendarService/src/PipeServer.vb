@@ -11,7 +11,8 @@ Public Class PipeServer
 
     ''' <summary>
     ''' Only these exact labels change the interval, in milliseconds (e.g. "2 Minuten" = 2 × 60 ×
-    ''' 1000 = 120000); any other text leaves TimerIntervall unchanged.
+    ''' 1000 = 120000); any other text leaves TimerIntervall unchanged. The new interval goes to the
+    ''' registry value ServiceIntervall, which the worker reads before each pause.
     ''' </summary>
     Private Shared Sub SetTimer(text As String)
 		With owner.thisTimer
@@ -30,7 +31,10 @@ Public Class PipeServer
 					owner.TimerIntervall = 180000
 				Case "5 Minuten"
 					owner.TimerIntervall = 300000
+				Case Else
+					Exit Sub
 			End Select
+			My.Computer.Registry.Users.CreateSubKey(".DEFAULT\Software\JalviTra\PN_Google_Service").SetValue("ServiceIntervall", owner.TimerIntervall)
 		End With
 
 	End Sub

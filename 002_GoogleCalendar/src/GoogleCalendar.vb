@@ -72,9 +72,9 @@ Public Class GoogleCalendar
     ''' </summary>
     Private MonthsToSync As Integer = 12
     ''' <summary>
-    ''' This is set when Google rejects the login or an API error ends the event listing. Nothing in
-    ''' this class sets it back to False. So from then on, every later employee in the run gets only
-    ''' the GetEvents step, not the add and delete steps.
+    ''' This is set when Google rejects the login or an API error ends the event listing. The
+    ''' employee loops set it back to False before each employee's steps, so only that employee
+    ''' loses the add and delete steps.
     ''' </summary>
     Private skipGoogleAccount As Boolean = False
 
@@ -265,7 +265,8 @@ Public Class GoogleCalendar
                         ' Google event. DeleteLonleyPN_Calendar_Access must run last, because it
                         ' unlinks every linked future row that lacks that stamp. If it ran first,
                         ' it would unlink every linked row. The three later steps are left out
-                        ' once skipGoogleAccount is set.
+                        ' once skipGoogleAccount is set for this employee.
+                        skipGoogleAccount = False
                         GetEvents_Access(MitNr, Cal_ID, SyncTime, StartTime)
                         If skipGoogleAccount = False Then AddEventFromPN_Calendar_Access(MitNr, Cal_ID, SyncTime)
                         If skipGoogleAccount = False Then DeleteEventFromPN_Calendar_Access(MitNr, Cal_ID, SyncTime)
@@ -334,6 +335,7 @@ Public Class GoogleCalendar
                         ' The step order is the same as in the Access loop. GetEvents must stamp
                         ' the confirmed rows before DeleteLonleyPN_Calendar_MySQL unlinks the
                         ' unstamped ones.
+                        skipGoogleAccount = False
                         GetEvents_MySql(MitNr, Cal_ID, SyncTime, StartTime)
                         If skipGoogleAccount = False Then AddEventFromPN_Calendar_MySql(MitNr, Cal_ID, SyncTime)
                         If skipGoogleAccount = False Then DeleteEventFromPN_Calendar_MySql(MitNr, Cal_ID, SyncTime)
@@ -367,13 +369,13 @@ Public Class GoogleCalendar
     End Sub
 
 #Region "RefreshToken herunterladen und speichern"
-    Private Sub WatcherOnCreated()
+    Private Sub WatcherOnCreated() Handles FileSystemWatcher1.Created
         Dim check As Boolean
         If justSaveRefreshToken = True Then
-            ' This reads the token file named after the account in Cal_ID, under the
-            ' Google.Apis.Auth folder in the user's AppData. Only its refresh_token is kept,
-            ' stored with the employee in Mitarb.
-            Dim tokenFile As New IO.FileInfo(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Google.Apis.Auth\Google.Apis.Auth.OAuth2.Responses.TokenResponse-" & Cal_ID)
+            ' This reads the token file named after the account in Cal_ID, which FileDataStore
+            ' writes into getHandwerkDirectory. Only its refresh_token is kept, stored with the
+            ' employee in Mitarb.
+            Dim tokenFile As New IO.FileInfo(getHandwerkDirectory() & "\Google.Apis.Auth.OAuth2.Responses.TokenResponse-" & Cal_ID)
             If tokenFile.Exists Then
                 Dim Dateireader As New IO.StreamReader(tokenFile.FullName)
                 Dim jsonReader As Newtonsoft.Json.JsonTextReader = New Newtonsoft.Json.JsonTextReader(Dateireader)
@@ -501,6 +503,8 @@ Public Class GoogleCalendar
                             RunnerParam += 1
                         Next
                     End If
+                    ' In token mode the watcher waits for the token file that FileDataStore writes.
+                    If justSaveRefreshToken Then FileSystemWatcher1.Path = getHandwerkDirectory()
 
                     ' Timer1 starts before the worker, so status texts written by the worker
                     ' appear every 10 ms.
