@@ -704,7 +704,6 @@ Public Class GoogleCalendar_Service
                         Try
                             Dim catcmd2 As MySqlCommandBuilder = New MySqlCommandBuilder(vCalendarDA)
                             vCalendarDA.Update(vCalendarDS.Tables(0))
-                            countDeletedEventsGoogle += 1
                         Catch ex As Exception
                             MsgBox(ex.Message & vbNewLine & ex.StackTrace)
                         End Try
@@ -1620,6 +1619,7 @@ Public Class GoogleCalendar_Service
                 Task.Run(AddressOf PipeServer.createPipeServer)
                 scopes.Add(CalendarService.Scope.Calendar)
                 OAUth2Credential = Nothing
+                IsRunning = True
                 ThreadPool.QueueUserWorkItem(AddressOf ServiceWorkerThread)
             Else
                 Me.Stop()
@@ -1631,12 +1631,12 @@ Public Class GoogleCalendar_Service
     End Sub
     ''' <summary>
     ''' Blocks until the worker has finished its current sync and its pause, so stopping can take a
-    ''' full cycle plus the interval.
+    ''' full cycle plus the interval. When OnStart stopped before starting the worker, nothing waits.
     ''' </summary>
     Protected Overrides Sub OnStop()
         EventLog1.WriteEntry("GoogleCalendar_Service wird beendet")
         stopping = True
-        stoppedEvent.WaitOne()
+        If IsRunning Then stoppedEvent.WaitOne()
     End Sub
 
     ''' <summary>

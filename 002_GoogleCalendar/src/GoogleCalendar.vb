@@ -417,6 +417,8 @@ Public Class GoogleCalendar
             ' starts the browser sign-in.
             OAUth2Credential = Await GoogleWebAuthorizationBroker.AuthorizeAsync(GoogleClientSecrets.Load(stream).Secrets, scopes, Cal_ID, CancellationToken.None, New FileDataStore(getHandwerkDirectory))
         End Using
+        ' The sync steps call Google through service, which works with this account's credential.
+        service = New CalendarService(New BaseClientService.Initializer() With {.HttpClientInitializer = OAUth2Credential, .ApplicationName = "Google-Calendar PN"})
 
     End Function
 #End Region

@@ -5,7 +5,8 @@ Public Class ConfigFile
 
     Protected Declare Function GetPrivateProfileString Lib "kernel32" Alias "GetPrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpSchlüsselName As String, ByVal lpDefault As String, ByVal lpReturnedString As String, ByVal nSize As Int32, ByVal lpFileName As String) As Int32
 
-    Protected Declare Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String) As Int32
+    ' lpString goes as a plain ANSI pointer, so that Nothing (RemoveKey) reaches the API as NULL under Mono too.
+    Protected Declare Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpKeyName As String, <MarshalAs(UnmanagedType.LPStr)> ByVal lpString As String, ByVal lpFileName As String) As Int32
 
     ''' <summary>
     ''' Aliased to WritePrivateProfileStringA; passing 0 for both key and value deletes the whole
@@ -50,7 +51,7 @@ Public Class ConfigFile
             Return False
         End If
 
-        Return WritePrivateProfileString(Section, Key, Value, Me.Path) = 0
+        Return WritePrivateProfileString(Section, Key, Value, Me.Path) <> 0
     End Function
 
     Public Function RemoveKey(ByVal Section As String, ByVal Key As String) As Boolean
@@ -59,7 +60,7 @@ Public Class ConfigFile
         End If
 
         ' A Nothing value makes the API remove the key instead of writing it.
-        Return WritePrivateProfileString(Section, Key, Nothing, Me.Path) = 0
+        Return WritePrivateProfileString(Section, Key, Nothing, Me.Path) <> 0
     End Function
 
     Public Function RemoveSection(ByVal Section As String) As Boolean
@@ -67,7 +68,7 @@ Public Class ConfigFile
             Return False
         End If
 
-        Return DeletePrivateProfileSection(Section, 0, 0, Me.Path) = 0
+        Return DeletePrivateProfileSection(Section, 0, 0, Me.Path) <> 0
     End Function
 
     Public Function Save(ByVal TargetPath As String, Optional ByVal JustCopy As Boolean = False) As Boolean
