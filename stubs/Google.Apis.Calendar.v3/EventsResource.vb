@@ -39,6 +39,13 @@ Namespace Google.Apis.Calendar.v3
             <RequestParameter("calendarId", RequestParameterType.Path)>
             Public Overridable Property CalendarId As String
 
+            ''' <summary>The event sent as the request body (insert, update).</summary>
+            Protected Body As [Event]
+
+            Protected Overrides Function GetBody() As Object
+                Return Body
+            End Function
+
             Public Overrides ReadOnly Property RestPath As String
                 Get
                     Return "calendars/{calendarId}/events"
@@ -122,16 +129,10 @@ Namespace Google.Apis.Calendar.v3
         Public Class InsertRequest
             Inherits EventsRequest(Of [Event])
 
-            Private ReadOnly body As [Event]
-
             Public Sub New(service As IClientService, body As [Event], calendarId As String)
                 MyBase.New(service, calendarId)
-                Me.body = body
+                Me.Body = body
             End Sub
-
-            Protected Overrides Function GetBody() As Object
-                Return body
-            End Function
 
             Public Overrides ReadOnly Property MethodName As String
                 Get
@@ -149,16 +150,10 @@ Namespace Google.Apis.Calendar.v3
         Public Class UpdateRequest
             Inherits EventRequest(Of [Event])
 
-            Private ReadOnly body As [Event]
-
             Public Sub New(service As IClientService, body As [Event], calendarId As String, eventId As String)
                 MyBase.New(service, calendarId, eventId)
-                Me.body = body
+                Me.Body = body
             End Sub
-
-            Protected Overrides Function GetBody() As Object
-                Return body
-            End Function
 
             Public Overrides ReadOnly Property MethodName As String
                 Get
