@@ -95,7 +95,7 @@ run_tests() {
   build
   down; up
   local xml=$RUN/tests.xml status=0
-  HOME=$PROGRAM_HOME mono "$(ls -d "$PACKAGES"/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe | head -1)" \
+  HOME=$PROGRAM_HOME mono "$PACKAGES/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe" \
     "$ROOT/tests/bin/Debug/net48/Backend.Tests.dll" -noshadow -parallel none -xml "$xml" || status=$?
   down
   python3 - "$xml" <<'PY'

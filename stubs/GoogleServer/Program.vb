@@ -1,7 +1,7 @@
 ' Stand-in for Google's sign-in (accounts.google.com, oauth2.googleapis.com) and the Calendar API
 ' server (www.googleapis.com), which cannot be reached here. It listens on 127.0.0.1 as an HTTPS
 ' proxy: it answers CONNECT for those three hosts only and then serves TLS itself with a
-' certificate from the CA that start.sh makes. Accounts, tokens and events live in a JSON file.
+' certificate from the CA that backend.sh up makes. Accounts, tokens and events live in a JSON file.
 ' Usage: GoogleServer PORT STATE.json CERT.pfx
 Imports System.IO
 Imports System.IO.Compression
@@ -230,21 +230,13 @@ Module Program
         Return values
     End Function
 
-    ' Request line and header lines up to the blank line, read byte by byte so that nothing of the
-    ' body or of the TLS handshake after a CONNECT is consumed.
+    ' Request line and header lines up to the blank line.
     Function ReadHead(stream As Stream) As List(Of String)
         Dim lines As New List(Of String)
-        Dim line As New StringBuilder
         Do
-            Dim b = stream.ReadByte()
-            If b < 0 Then Throw New EndOfStreamException()
-            If b = 10 Then
-                If line.Length = 0 Then Return lines
-                lines.Add(line.ToString())
-                line.Clear()
-            ElseIf b <> 13 Then
-                line.Append(ChrW(b))
-            End If
+            Dim line = ReadLine(stream)
+            If line = "" Then Return lines
+            lines.Add(line)
         Loop
     End Function
 
@@ -274,6 +266,8 @@ Module Program
         Return Encoding.UTF8.GetString(data.ToArray())
     End Function
 
+    ' One line, read byte by byte so that nothing of the body or of the TLS handshake after a
+    ' CONNECT is consumed; "" at the end of the stream.
     Function ReadLine(stream As Stream) As String
         Dim line As New StringBuilder
         Do
