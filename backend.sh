@@ -20,7 +20,8 @@ DB="mariadb --no-defaults --socket=$RUN/db/mysqld.sock -uroot"
 wait_for() { for _ in $(seq 1 100); do "$@" >/dev/null 2>&1 && return 0; sleep 0.2; done; echo "timed out: $*" >&2; return 1; }
 
 build() {
-  dotnet build "$ROOT/Backend.sln" -v q -nologo
+  # The restore reaches the package registry directly, not through the Google stand-in.
+  env -u https_proxy -u no_proxy dotnet build "$ROOT/Backend.sln" -v q -nologo
 }
 
 layout() {
