@@ -1,4 +1,5 @@
 Imports System.IO
+Imports Newtonsoft.Json.Linq
 
 Public Class FormTests
     Private Shared Function StartForm(account As String, Optional arguments As String = "") As Process
@@ -55,10 +56,11 @@ Public Class FormTests
     <Fact>
     Public Sub SyncModeSyncsAndCloses()
         ResetDatabase()
-        Dim sven = Account("sven")
-        Sql("INSERT INTO Mitarb VALUES (6, @p0, 'gespeichert')", sven)
+        Dim sven = Account("sven"), vera = Account("vera")
+        Sql("INSERT INTO Mitarb VALUES (6, @p0, 'gespeichert'), (7, @p1, NULL)", sven, vera)
         Dim googleEvent = AddGoogleEvent(sven, "Von Google", Timed(Today.AddDays(2).AddHours(9)), Timed(Today.AddDays(2).AddHours(10)))
         Dim pnRow = AddAppointment(6, Today.AddDays(2), 14, 15, "Vom PN")
+        Sql("INSERT INTO KalenderTermineMitarbeiter (KalID, MitarbeiterNr) VALUES (@p0, 6), (@p0, 7)", pnRow)
 
         Dim form = StartForm(sven)
         Assert.True(form.WaitForExit(90000), "the window closes after the sync")
@@ -66,6 +68,8 @@ Public Class FormTests
         Dim fromGoogle = Sql("SELECT * FROM Kalendertermine WHERE GoogleUID = @p0", googleEvent("id").ToString()).Rows
         Assert.Equal("Von Google", fromGoogle(0)("Suchbegriff"))
         Dim uid = Appointment(pnRow)("GoogleUID").ToString()
-        Assert.Contains(GoogleEvents(sven), Function(e) e("id").ToString() = uid AndAlso e("summary").ToString() = "Vom PN")
+        Dim created = GoogleEvents(sven).Cast(Of JObject)().First(Function(e) e("id").ToString() = uid)
+        Assert.Equal("Vom PN", created("summary").ToString())
+        Assert.Equal({sven, vera}, created("attendees").Select(Function(a) a("email").ToString()).OrderBy(Function(m) m))
     End Sub
 End Class

@@ -115,6 +115,7 @@ Public Class ServiceTests
         Dim created = byId(added("GoogleUID").ToString())
         Assert.Equal("Neu im PN", created("summary").ToString())
         Assert.Equal(cycle.Tomorrow.AddHours(7), DateTimeOffset.Parse(created("start")("dateTime").ToString()).LocalDateTime)
+        Assert.Contains(cycle.A, created("attendees").Select(Function(a) a("email").ToString()))
         Assert.Contains(cycle.B, created("attendees").Select(Function(a) a("email").ToString()))
 
         Assert.Equal("cancelled", byId(cycle.Retired("id").ToString())("status").ToString())
@@ -169,13 +170,13 @@ Public Class ServiceRunTests
         End Using
     End Sub
 
-    ' Error paths: a revoked token is logged and the others still sync; a calendar the token cannot
-    ' open costs only that employee the Add and Delete steps.
+    ' Error paths: a revoked token is logged, its employee is not synced and the others still sync; a
+    ' calendar the token cannot open costs only that employee the Add and Delete steps.
     <Fact>
     Public Sub GoogleFailuresStayWithTheirEmployee()
         ResetDatabase()
         Dim other = Account("otto"), ok = Account("olga")
-        Sql("INSERT INTO Mitarb VALUES (1, @p0, 'refresh-nie-ausgegeben'), (2, @p1, @p2), (3, @p3, @p4)",
+        Sql("INSERT INTO Mitarb VALUES (4, @p0, 'refresh-nie-ausgegeben'), (2, @p1, @p2), (3, @p3, @p4)",
             Account("rita"), Account("nina"), SignIn(other), ok, SignIn(ok))
         Dim ninasRow = AddAppointment(2, Today.AddDays(1), 9, 10, "Nina")
         Dim olgasRow = AddAppointment(3, Today.AddDays(1), 9, 10, "Olga")
@@ -185,6 +186,7 @@ Public Class ServiceRunTests
             Dim log = ErrorLog(service.ErrorFile)
             Assert.Contains("Error:""invalid_grant"", Description:""Token has been revoked."", Uri:""""", log)
             Assert.Contains("Not Found", log)
+            Assert.DoesNotContain(service.Messages(), Function(m) m.Contains(Account("rita")))
         End Using
         Assert.Equal(DBNull.Value, Appointment(ninasRow)("GoogleUID"))
         Dim olgas = Appointment(olgasRow)

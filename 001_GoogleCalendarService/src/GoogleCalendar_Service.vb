@@ -361,8 +361,9 @@ Public Class GoogleCalendar_Service
             service = New CalendarService(New BaseClientService.Initializer() With {.HttpClientInitializer = OAUth2Credential, .ApplicationName = "Google-Calendar PN_Service"})
 
         Catch ex As Exception
-            ' Only a revoked token is written to the error log; any other failure here passes
-            ' without a log entry.
+            ' Without a fresh token the account is not synced. Only a revoked token is written to
+            ' the error log; any other failure here passes without a log entry.
+            OAUth2Credential = Nothing
             If ex.Message = "Error:""invalid_grant"", Description:""Token has been revoked."", Uri:""""" Then
                 WriteErrorLog(ex.Message & "_" & ex.StackTrace)
 
@@ -392,10 +393,10 @@ Public Class GoogleCalendar_Service
         ' GoogleCalEmail are ignored.
         If Not Table Is Nothing Then
             If Table.Rows.Count > 0 Then
+                Dim AttendeeArray As New List(Of EventAttendee)
                 For Each row As DataRow In Table.Rows
                     If Not IsDBNull(row("GoogleCalEmail")) Then
                         If row("GoogleCalEmail").ToString <> "" Then
-                            Dim AttendeeArray As New List(Of EventAttendee)
                             AttendeeArray.Add(New EventAttendee With {
                                 .Email = row("GoogleCalEmail").ToString
                             })
@@ -1112,10 +1113,10 @@ Public Class GoogleCalendar_Service
                                         mEvent.Start = _startTime
                                         mEvent.End = _endTime
                                         If Not dsCalMA.Tables(0) Is Nothing Then
+                                            Dim AttendeeArray As New List(Of EventAttendee)
                                             For Each CalMA_Row As DataRow In dsCalMA.Tables(0).Rows
                                                 If Not IsDBNull(CalMA_Row("GoogleCalEmail")) Then
                                                     If CalMA_Row("GoogleCalEmail").ToString <> "" Then
-                                                        Dim AttendeeArray As New List(Of EventAttendee)
                                                         AttendeeArray.Add(New EventAttendee With {
                                                             .Email = CalMA_Row("GoogleCalEmail").ToString
                                                         })
@@ -1512,10 +1513,10 @@ Public Class GoogleCalendar_Service
                                         mEvent.Start = _startTime
                                         mEvent.End = _endTime
                                         If Not dsCalMA.Tables(0) Is Nothing Then
+                                            Dim AttendeeArray As New List(Of EventAttendee)
                                             For Each CalMA_Row As DataRow In dsCalMA.Tables(0).Rows
                                                 If Not IsDBNull(CalMA_Row("GoogleCalEmail")) Then
                                                     If CalMA_Row("GoogleCalEmail").ToString <> "" Then
-                                                        Dim AttendeeArray As New List(Of EventAttendee)
                                                         AttendeeArray.Add(New EventAttendee With {
                                                             .Email = CalMA_Row("GoogleCalEmail").ToString
                                                         })
@@ -1593,6 +1594,7 @@ Public Class GoogleCalendar_Service
                         Dim InstallationsDateipfad_MySQl_Connector_Net As New DirectoryInfo(ApplicationPath)
                         Process.Start(InstallationsDateipfad_MySQl_Connector_Net.FullName & "\mysql-connector-net-6.8.3.msi")
                         Me.Stop()
+                        Exit Sub
                     End If
                 Else
                     If AccessDatenpfad <> "" Then
@@ -1604,9 +1606,11 @@ Public Class GoogleCalendar_Service
                             Dim InstallationsDateipfad_Accesstreiber As New DirectoryInfo(ApplicationPath)
                             Process.Start(InstallationsDateipfad_Accesstreiber.FullName & "\AccessDatabaseEngine.exe")
                             Me.Stop()
+                            Exit Sub
                         End If
                     Else
                         Me.Stop()
+                        Exit Sub
                     End If
 
                 End If
@@ -1654,9 +1658,11 @@ Public Class GoogleCalendar_Service
                 ' value is written back as 15000.
                 Dim regKey As RegistryKey = Registry.Users.OpenSubKey(".DEFAULT\Software\JalviTra\PN_Google_Service", False)
                 refInterval = regKey.GetValue("ServiceIntervall", String.Empty)
+                regKey.Close()
                 If refInterval = "" Then
                     Dim registryNew As RegistryKey = My.Computer.Registry.Users.CreateSubKey(".DEFAULT\Software\JalviTra\PN_Google_Service")
                     registryNew.SetValue("ServiceIntervall", 15000)
+                    registryNew.Close()
                     refInterval = "15000"
                 End If
             Catch ex As Exception
@@ -1858,8 +1864,8 @@ Public Class GoogleCalendar_Service
     End Function
     ''' <summary>
     ''' Appends a time-stamped entry to C:\Error.txt. Above 2 MiB (2097152 = 2 × 1024 × 1024 bytes)
-    ''' the file is first renamed with today's short date appended. Any failure while logging is
-    ''' swallowed.
+    ''' the file is first renamed with today's short date appended, unless that name is taken; then
+    ''' it grows on. Any failure while logging is swallowed.
     ''' </summary>
     Public Sub WriteErrorLog(ErrorMessage As String)
         Try
@@ -1867,7 +1873,7 @@ Public Class GoogleCalendar_Service
             If LogPFad <> "" Then
                 Dim f As New FileInfo(LogPFad)
                 If f.Exists Then
-                    If f.Length > 2097152 Then
+                    If f.Length > 2097152 And Not File.Exists(LogPFad & "_" & Now.ToShortDateString) Then
                         Dim newPath As String
                         newPath = LogPFad & "_" & Now.ToShortDateString
                         f.MoveTo(newPath)

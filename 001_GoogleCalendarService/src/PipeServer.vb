@@ -34,7 +34,7 @@ Public Class PipeServer
 				Case Else
 					Exit Sub
 			End Select
-			My.Computer.Registry.Users.CreateSubKey(".DEFAULT\Software\JalviTra\PN_Google_Service").SetValue("ServiceIntervall", owner.TimerIntervall)
+			My.Computer.Registry.SetValue("HKEY_USERS\.DEFAULT\Software\JalviTra\PN_Google_Service", "ServiceIntervall", owner.TimerIntervall)
 		End With
 
 	End Sub
@@ -57,6 +57,7 @@ Public Class PipeServer
 			While True
 				pipeServer.WaitForConnection()
 
+				Try
 				Do
 					stringBuilder.Length = 0
 					Do
@@ -78,16 +79,23 @@ Public Class PipeServer
 					End If
 
 				Loop Until numBytes = 0
+				Catch ex As IO.IOException
+					' The client broke the connection off; its unfinished text is dropped.
+					decoder.Reset()
+				End Try
 
 
-				' Read returned 0 because the client closed, so the single instance is freed for
-				' the next client.
+				' Read returned 0 because the client closed, or the connection broke, so the single
+				' instance is freed for the next client.
 				pipeServer.Disconnect()
 
 			End While
 		Catch ex As Exception
-			' Any exception ends the loop, and the pipe is not created again.
-			MessageBox.Show(ex.Message)
+			' Any other exception ends the loop, and the pipe is not created again. A service shows
+			' no dialog, so the error goes to its error log.
+			owner.WriteErrorLog(ex.Message)
+		Finally
+			If pipeServer IsNot Nothing Then pipeServer.Dispose()
 		End Try
 
 	End Sub

@@ -452,6 +452,7 @@ Public Class GoogleCalendar
                         Dim MyDir As New DirectoryInfo(Application.StartupPath)
                         Process.Start(MyDir.FullName & "\mysql-connector-net-6.8.3.msi")
                         Me.Close()
+                        Exit Sub
                     End If
                 Else
                     If Not AccessDatenpfad = "" Then
@@ -466,9 +467,11 @@ Public Class GoogleCalendar
                             Dim MyDir As New DirectoryInfo(Application.StartupPath)
                             Process.Start(MyDir.FullName & "\AccessDatabaseEngine.exe")
                             Me.Close()
+                            Exit Sub
                         End If
                     Else
                         Me.Close()
+                        Exit Sub
                     End If
 
                 End If
@@ -552,10 +555,10 @@ Public Class GoogleCalendar
         '------------------------------------------------------------------
         If Not Table Is Nothing Then
             If Table.Rows.Count > 0 Then
+                Dim Participants As New List(Of Data.EventAttendee)
                 For Each row As DataRow In Table.Rows
                     If Not IsDBNull(row("GoogleCalEmail")) Then
                         If Not row("GoogleCalEmail").ToString = "" Then
-                            Dim Participants As New List(Of Data.EventAttendee)
                             Participants.Add(New Data.EventAttendee With {.Email = row("GoogleCalEmail").ToString})
                             calendarEvent.Attendees = Participants
                         End If
@@ -1126,8 +1129,9 @@ Public Class GoogleCalendar
             ' A full page of 2500 items means more events may lie in the window. So the span
             ' shrinks by one month and the whole list is fetched again. Because MonthsToSync is a
             ' field, the shorter span holds for every later employee in this run. For example, 12
-            ' months returning 2500 items retries with 11. Below 1, the window stays at one month.
-            If ListEvents.Items.Count >= 2500 Then
+            ' months returning 2500 items retries with 11. At one month the window shrinks no further,
+            ' and the full page is taken as it is.
+            If ListEvents.Items.Count >= 2500 And MonthsToSync > 1 Then
                 'Zu viele Termine. Zeitspanne reduzieren
                 MonthsToSync = MonthsToSync - 1
                 request = Nothing
@@ -1455,10 +1459,10 @@ Public Class GoogleCalendar
                                     ev.End = newEndTime
 
                                     If Not MyDataSetAccessConTeilnehmer.Tables(0) Is Nothing Then
+                                        Dim Participants As New List(Of Data.EventAttendee)
                                         For Each Row As DataRow In MyDataSetAccessConTeilnehmer.Tables(0).Rows
                                             If Not IsDBNull(Row("GoogleCalEmail")) Then
                                                 If Not Row("GoogleCalEmail").ToString = "" Then
-                                                    Dim Participants As New List(Of Data.EventAttendee)
                                                     Participants.Add(New Data.EventAttendee With {.Email = Row("GoogleCalEmail").ToString})
                                                     ev.Attendees = Participants
 
@@ -1663,7 +1667,7 @@ Public Class GoogleCalendar
             Dim ListEvents As Events = request.Execute()
             ' Same rule as in the Access version: a full page shortens MonthsToSync for the rest
             ' of the run and restarts the listing.
-            If ListEvents.Items.Count >= 2500 Then
+            If ListEvents.Items.Count >= 2500 And MonthsToSync > 1 Then
                 'Zu viele Termine. Zeitspanne reduzieren
                 MonthsToSync = MonthsToSync - 1
                 request = Nothing
@@ -1945,10 +1949,10 @@ Public Class GoogleCalendar
                                     ev.End = newEndTime
 
                                     If Not MySqlDataSetConTeilnehmer.Tables(0) Is Nothing Then
+                                        Dim Participants As New List(Of Data.EventAttendee)
                                         For Each Row As DataRow In MySqlDataSetConTeilnehmer.Tables(0).Rows
                                             If Not IsDBNull(Row("GoogleCalEmail")) Then
                                                 If Not Row("GoogleCalEmail").ToString = "" Then
-                                                    Dim Participants As New List(Of Data.EventAttendee)
                                                     Participants.Add(New Data.EventAttendee With {.Email = Row("GoogleCalEmail").ToString})
                                                     ev.Attendees = Participants
 
@@ -2098,8 +2102,8 @@ Public Class GoogleCalendar
                 Dim objInfo As New IO.FileInfo(LogFile)
                 If objInfo.Exists Then
                     ' 2097152 bytes is 2 MB. A larger log is renamed with the short date appended,
-                    ' and a new file is started.
-                    If objInfo.Length > 2097152 Then 'Dateigröße ist größer als 2MB
+                    ' and a new file is started. Once that day's name is taken, the log grows on.
+                    If objInfo.Length > 2097152 And Not IO.File.Exists(LogFile & "_" & Now.ToShortDateString) Then 'Dateigröße ist größer als 2MB
 
                         objInfo.MoveTo(LogFile & "_" & Now.ToShortDateString)
                     End If
