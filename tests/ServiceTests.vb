@@ -115,8 +115,7 @@ Public Class ServiceTests
         Dim created = byId(added("GoogleUID").ToString())
         Assert.Equal("Neu im PN", created("summary").ToString())
         Assert.Equal(cycle.Tomorrow.AddHours(7), DateTimeOffset.Parse(created("start")("dateTime").ToString()).LocalDateTime)
-        Assert.Contains(cycle.A, created("attendees").Select(Function(a) a("email").ToString()))
-        Assert.Contains(cycle.B, created("attendees").Select(Function(a) a("email").ToString()))
+        Assert.Equal({cycle.A, cycle.B}, created("attendees").Select(Function(a) a("email").ToString()).OrderBy(Function(m) m))
 
         Assert.Equal("cancelled", byId(cycle.Retired("id").ToString())("status").ToString())
         Assert.Equal(DBNull.Value, Appointment(cycle.RowRetired)("GoogleUID"))
