@@ -26,8 +26,8 @@ build() {
 
 layout() {
   mkdir -p "$RUN/HW/Service" "$RUN/HW/Programm" "$RUN/Temp" "$RUN/C:" "$PROGRAM_HOME"
-  cp -r "$ROOT/001_GoogleCalendarService/src/bin/Debug/net48/." "$RUN/HW/Service/"
-  cp -r "$ROOT/002_GoogleCalendar/src/bin/Debug/net48/." "$RUN/HW/Programm/"
+  cp -r "$ROOT/GoogleCalendarService/src/bin/Debug/net48/." "$RUN/HW/Service/"
+  cp -r "$ROOT/GoogleCalendar/src/bin/Debug/net48/." "$RUN/HW/Programm/"
   cp "$ROOT/stubs/pn-db/hw2000.ini" "$RUN/HW/hw2000.ini"
   # The installed-programs entry that IsInstalled looks for: the MySQL driver is there.
   local key=/etc/mono/registry/LocalMachine/software/microsoft/windows/currentversion/uninstall/mysqlconnectornet
