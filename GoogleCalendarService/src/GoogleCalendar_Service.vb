@@ -408,9 +408,9 @@ Public Class GoogleCalendar_Service
             End If
         End If
         Try
-            Dim InsertResponse As Google.Apis.Calendar.v3.EventsResource.InsertRequest
-            InsertResponse = New EventsResource(service).Insert(event1, Cal_ID)
-            Dim InsertedEvent As [Event] = InsertResponse.Execute()
+            Dim insertRequest As Google.Apis.Calendar.v3.EventsResource.InsertRequest
+            insertRequest = New EventsResource(service).Insert(event1, Cal_ID)
+            Dim InsertedEvent As [Event] = insertRequest.Execute()
             countCreatedEventsGoogle += 1
             Me.Msg = "Mitarbeiter: " & MitNr & " mit dem Konto: " & Cal_ID & " - Es wird ein Google - Termin hinzugefügt"
             PipeClient_Send()
@@ -855,7 +855,7 @@ Public Class GoogleCalendar_Service
             ' The window is shortened by one month and the list is fetched again. MonthsToSync is
             ' a field, so the shorter window stays for later accounts and runs; example: 12 months
             ' becomes 11, then 10.
-            If eventslist.Count >= 2500 Then
+            If eventslist.Count >= numEventsPerRequest Then
                 MonthsToSync = MonthsToSync - 1
                 eventsListRequest = Nothing
                 GetEvents_Access(MitarbNr, Cal_ID, SyncTime, StartTime)
@@ -936,7 +936,7 @@ Public Class GoogleCalendar_Service
                                     catcmdAddNewRow.Parameters.AddWithValue("@bisZeit", OleDbType.DBTime).Value = bisZeit
                                 End If
                                 If Not mEvent.Summary Is Nothing Then
-                                    catcmdAddNewRow.Parameters.AddWithValue("@Suchbegriff", mEvent.Summary.ToString)
+                                    catcmdAddNewRow.Parameters.AddWithValue("@Suchbegriff", mEvent.Summary)
                                 Else
                                     catcmdAddNewRow.Parameters.AddWithValue("@Suchbegriff", "")
                                 End If
@@ -944,9 +944,9 @@ Public Class GoogleCalendar_Service
                                     ' Beschreibung takes at most the first 50 characters; an
                                     ' 80-character description keeps characters 1 to 50.
                                     If mEvent.Description.Length > 50 Then
-                                        catcmdAddNewRow.Parameters.AddWithValue("@Beschreibung", Mid(mEvent.Description.ToString, 1, 50))
+                                        catcmdAddNewRow.Parameters.AddWithValue("@Beschreibung", Mid(mEvent.Description, 1, 50))
                                     Else
-                                        catcmdAddNewRow.Parameters.AddWithValue("@Beschreibung", mEvent.Description.ToString)
+                                        catcmdAddNewRow.Parameters.AddWithValue("@Beschreibung", mEvent.Description)
                                     End If
                                 Else
                                     catcmdAddNewRow.Parameters.AddWithValue("@Beschreibung", "")
@@ -1022,7 +1022,7 @@ Public Class GoogleCalendar_Service
                                         dsRow("bisZeit") = bisZeit
                                     End If
                                     If Not mEvent.Summary Is Nothing Then
-                                        dsRow("Suchbegriff") = mEvent.Summary.ToString
+                                        dsRow("Suchbegriff") = mEvent.Summary
                                     Else
                                         dsRow("Suchbegriff") = ""
                                     End If
@@ -1052,7 +1052,7 @@ Public Class GoogleCalendar_Service
                                     If IsDBNull(dsRow("GoogleEditUrl")) Then
                                         dsRow("GoogleEditUrl") = mEvent.HtmlLink.ToString
                                     Else
-                                        If CStr(dsRow("GoogleEditUrl")) <> CStr(mEvent.HtmlLink.ToString) Then
+                                        If CStr(dsRow("GoogleEditUrl")) <> mEvent.HtmlLink.ToString Then
                                             dsRow("GoogleEditUrl") = mEvent.HtmlLink.ToString
                                         End If
                                     End If
@@ -1081,7 +1081,7 @@ Public Class GoogleCalendar_Service
                                     If IsDBNull(dsRow("GoogleEditUrl")) Then
                                         dsRow("GoogleEditUrl") = mEvent.HtmlLink.ToString
                                     Else
-                                        If CStr(dsRow("GoogleEditUrl")) <> CStr(mEvent.HtmlLink.ToString) Then
+                                        If CStr(dsRow("GoogleEditUrl")) <> mEvent.HtmlLink.ToString Then
                                             dsRow("GoogleEditUrl") = mEvent.HtmlLink.ToString
                                         End If
                                     End If
@@ -1130,7 +1130,7 @@ Public Class GoogleCalendar_Service
                                         ' GoogleApiException handler. That handler sets
                                         ' skipGoogleAccount and drops the remaining events of this
                                         ' list.
-                                        Dim editResponse As [Event] = service.Events.Update(mEvent, Cal_ID, mEvent.Id).Execute()
+                                        service.Events.Update(mEvent, Cal_ID, mEvent.Id).Execute()
                                         countEditedEventsGoogle += 1
                                     End If
                                 End If
@@ -1159,8 +1159,7 @@ Public Class GoogleCalendar_Service
             skipGoogleAccount = True
             WriteErrorLog(ex.Message & "_" & ex.StackTrace)
         Catch ex As Exception
-            Dim msg2 As String = ex.Message
-            If msg2 = "Google.Apis.Requests.RequestError  Not Found [404]  Errors [   Message[Not Found] Location[ - ] Reason[notFound] Domain[global]  ]  " Then
+            If ex.Message = "Google.Apis.Requests.RequestError  Not Found [404]  Errors [   Message[Not Found] Location[ - ] Reason[notFound] Domain[global]  ]  " Then
                 Debug.Print("ex")
 
             End If
@@ -1302,7 +1301,7 @@ Public Class GoogleCalendar_Service
             Dim listEvents As Google.Apis.Calendar.v3.Data.Events = eventsListRequest.Execute()
 
             Dim eventslist As IList(Of [Event]) = listEvents.Items
-            If eventslist.Count >= 2500 Then
+            If eventslist.Count >= numEventsPerRequest Then
                 MonthsToSync = MonthsToSync - 1
                 eventsListRequest = Nothing
                 GetEvents_MySql(MitarbNr, Cal_ID, SyncTime, StartTime)
@@ -1363,15 +1362,15 @@ Public Class GoogleCalendar_Service
                                 catcmdAddNewRow.Parameters.AddWithValue("@bisZeit", bisZeit)
                             End If
                             If Not mEvent.Summary Is Nothing Then
-                                catcmdAddNewRow.Parameters.AddWithValue("@Suchbegriff", mEvent.Summary.ToString)
+                                catcmdAddNewRow.Parameters.AddWithValue("@Suchbegriff", mEvent.Summary)
                             Else
                                 catcmdAddNewRow.Parameters.AddWithValue("@Suchbegriff", "")
                             End If
                             If Not mEvent.Description Is Nothing Then
                                 If mEvent.Description.Length > 50 Then
-                                    catcmdAddNewRow.Parameters.AddWithValue("@Beschreibung", Mid(mEvent.Description.ToString, 1, 50))
+                                    catcmdAddNewRow.Parameters.AddWithValue("@Beschreibung", Mid(mEvent.Description, 1, 50))
                                 Else
-                                    catcmdAddNewRow.Parameters.AddWithValue("@Beschreibung", mEvent.Description.ToString)
+                                    catcmdAddNewRow.Parameters.AddWithValue("@Beschreibung", mEvent.Description)
                                 End If
                             Else
                                 catcmdAddNewRow.Parameters.AddWithValue("@Beschreibung", "")
@@ -1435,16 +1434,16 @@ Public Class GoogleCalendar_Service
                                         dsRow("bisZeit") = bisZeit
                                     End If
                                     If Not mEvent.Summary Is Nothing Then
-                                        dsRow("Suchbegriff") = mEvent.Summary.ToString
+                                        dsRow("Suchbegriff") = mEvent.Summary
                                     Else
                                         dsRow("Suchbegriff") = ""
                                     End If
                                     If Not mEvent.Description Is Nothing Then
                                         If mEvent.Description.Length > 50 Then
-                                            dsRow("Beschreibung") = Mid(mEvent.Description.ToString, 1, 50)
+                                            dsRow("Beschreibung") = Mid(mEvent.Description, 1, 50)
 
                                         Else
-                                            dsRow("Beschreibung") = mEvent.Description.ToString
+                                            dsRow("Beschreibung") = mEvent.Description
                                         End If
                                     Else
                                         dsRow("Beschreibung") = ""
@@ -1463,7 +1462,7 @@ Public Class GoogleCalendar_Service
                                     If IsDBNull(dsRow("GoogleEditUrl")) Then
                                         dsRow("GoogleEditUrl") = mEvent.HtmlLink.ToString
                                     Else
-                                        If CStr(dsRow("GoogleEditUrl")) <> CStr(mEvent.HtmlLink.ToString) Then
+                                        If CStr(dsRow("GoogleEditUrl")) <> mEvent.HtmlLink.ToString Then
                                             dsRow("GoogleEditUrl") = mEvent.HtmlLink.ToString
                                         End If
                                     End If
@@ -1528,7 +1527,7 @@ Public Class GoogleCalendar_Service
                                         ' The whole event is sent back under the same Id. A Google
                                         ' error here ends this account's list through the
                                         ' GoogleApiException handler.
-                                        Dim editResponse As [Event] = service.Events.Update(mEvent, Cal_ID, mEvent.Id).Execute()
+                                        service.Events.Update(mEvent, Cal_ID, mEvent.Id).Execute()
                                         countEditedEventsGoogle += 1
                                     End If
                                 End If
