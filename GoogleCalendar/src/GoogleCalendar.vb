@@ -378,7 +378,6 @@ Public Class GoogleCalendar
             Dim tokenFile As New IO.FileInfo(getHandwerkDirectory() & "\Google.Apis.Auth.OAuth2.Responses.TokenResponse-" & Cal_ID)
             If tokenFile.Exists Then
                 Dim Dateireader As New IO.StreamReader(tokenFile.FullName)
-                Dim jsonReader As Newtonsoft.Json.JsonTextReader = New Newtonsoft.Json.JsonTextReader(Dateireader)
                 Dim Daten As Token = Newtonsoft.Json.JsonConvert.DeserializeObject(Of Token)(Dateireader.ReadToEnd)
                 If AccessDB = True Then check = SetRefreshToken_Access(MitNr, Daten.refresh_token)
                 If MySqlDB = True Then check = SetRefreshToken_MySQL(MitNr, Daten.refresh_token)
@@ -679,16 +678,16 @@ Public Class GoogleCalendar
                             '--------------------------------------------------------------------------------
                             '--- Hole Mitabeiter-ID und Emailadresse der Teilnehmer des Termins
                             '--------------------------------------------------------------------------------
-                            Dim MyAccessCConTeilnehmer As New OleDb.OleDbCommand
+                            Dim MyAccessCommandTeilnehmer As New OleDb.OleDbCommand
                             Dim MyAdapterAccessConTeilnehmer As New OleDb.OleDbDataAdapter
                             Dim DataSetAccessConTeilnehmer As New DataSet
-                            MyAccessCConTeilnehmer.Connection = MyAccessCon
-                            MyAccessCConTeilnehmer.CommandText = "SELECT KalenderTermineMitarbeiter.KalID, KalenderTermineMitarbeiter.MitarbeiterNr, Mitarb.GoogleCalEmail " & _
+                            MyAccessCommandTeilnehmer.Connection = MyAccessCon
+                            MyAccessCommandTeilnehmer.CommandText = "SELECT KalenderTermineMitarbeiter.KalID, KalenderTermineMitarbeiter.MitarbeiterNr, Mitarb.GoogleCalEmail " & _
                                                                  "FROM KalenderTermineMitarbeiter " & _
                                                                  "INNER JOIN Mitarb ON KalenderTermineMitarbeiter.MitarbeiterNr = Mitarb.Nr " & _
                                                                  "where KalID = @KalID"
-                            MyAccessCConTeilnehmer.Parameters.Add("@KalID", OleDbType.Integer).Value = CLng(row("ID"))
-                            MyAdapterAccessConTeilnehmer.SelectCommand = MyAccessCConTeilnehmer
+                            MyAccessCommandTeilnehmer.Parameters.Add("@KalID", OleDbType.Integer).Value = CLng(row("ID"))
+                            MyAdapterAccessConTeilnehmer.SelectCommand = MyAccessCommandTeilnehmer
                             MyAdapterAccessConTeilnehmer.Fill(DataSetAccessConTeilnehmer)
 
                             Dim newId = AddEvents(row("Suchbegriff").ToString, "", row("Beschreibung").ToString, vonDateTime, bisDateTime, DataSetAccessConTeilnehmer.Tables(0))
@@ -888,7 +887,7 @@ Public Class GoogleCalendar
                         row("GoogleSyncTime") = SyncTime
                         row.EndEdit()
 
-                        Dim MyUpdateAccessCCmd As New OleDb.OleDbCommandBuilder(MyAdapter)
+                        Dim MyAccesscb As New OleDb.OleDbCommandBuilder(MyAdapter)
 
                         Try
                             ' Updating inside the loop writes each row right after its Google
@@ -960,7 +959,7 @@ Public Class GoogleCalendar
 
                         'Neue Einstellung in der MySql-Datenbank übertragen
                         Try
-                            Dim myUpdateCommand As New MySql.Data.MySqlClient.MySqlCommandBuilder(MySQLAdapter)
+                            Dim MySQLCommandBuilder As New MySql.Data.MySqlClient.MySqlCommandBuilder(MySQLAdapter)
                             MySQLAdapter.Update(DataSet1.Tables(0))
 
                         Catch ex As Exception
@@ -1019,7 +1018,7 @@ Public Class GoogleCalendar
                     row("GoogleSyncMaster") = "PN"
                     row("GoogleSyncTime") = SyncTime
                     row.EndEdit()
-                    Dim MyUpdateAccessCCmd As New OleDb.OleDbCommandBuilder(MyAdapter)
+                    Dim MyAccesscb As New OleDb.OleDbCommandBuilder(MyAdapter)
                     Try
                         MyAdapter.Update(DataSet1.Tables(0))
                     Catch ex As Exception
@@ -1264,16 +1263,16 @@ Public Class GoogleCalendar
                                 ' summary. For example, a 64-character summary keeps characters 1
                                 ' to 50.
                                 If ev.Summary.Length > 50 Then
-                                    MyAccessInsertCommand.Parameters.AddWithValue("@Suchbegriff", Mid(ev.Summary.ToString, 1, 50))
+                                    MyAccessInsertCommand.Parameters.AddWithValue("@Suchbegriff", Mid(ev.Summary, 1, 50))
                                 Else
-                                    MyAccessInsertCommand.Parameters.AddWithValue("@Suchbegriff", ev.Summary.ToString)
+                                    MyAccessInsertCommand.Parameters.AddWithValue("@Suchbegriff", ev.Summary)
                                 End If
                             Else
                                 MyAccessInsertCommand.Parameters.AddWithValue("@Suchbegriff", "")
                             End If
 
                             If Not ev.Description Is Nothing Then
-                                MyAccessInsertCommand.Parameters.AddWithValue("@Beschreibung", ev.Description.ToString)
+                                MyAccessInsertCommand.Parameters.AddWithValue("@Beschreibung", ev.Description)
                             Else
                                 MyAccessInsertCommand.Parameters.AddWithValue("@Beschreibung", "")
                             End If
@@ -1363,14 +1362,14 @@ Public Class GoogleCalendar
                                     If ev.Summary.Length > 50 Then
                                         EvRow("Suchbegriff") = Mid(ev.Summary, 1, 50)
                                     Else
-                                        EvRow("Suchbegriff") = ev.Summary.ToString
+                                        EvRow("Suchbegriff") = ev.Summary
                                     End If
                                 Else
                                     EvRow("Suchbegriff") = ""
                                 End If
 
                                 If Not ev.Description Is Nothing Then
-                                    EvRow("Beschreibung") = ev.Description.ToString
+                                    EvRow("Beschreibung") = ev.Description
                                 Else
                                     EvRow("Beschreibung") = ""
                                 End If
@@ -1429,18 +1428,18 @@ Public Class GoogleCalendar
                                     Dim Beleg As String = ""
 
                                     '---Hole Teilnehmer
-                                    Dim MyAccessConTeilnehmer As New OleDbCommand
+                                    Dim MyAccessCommandTeilnehmer As New OleDbCommand
                                     Dim MyAccessAdapterAccessConTeilnehmer As New OleDbDataAdapter
                                     Dim MyDataSetAccessConTeilnehmer As New DataSet
-                                    MyAccessConTeilnehmer.Connection = MyAccessConnection
-                                    MyAccessConTeilnehmer.CommandText = "SELECT KalenderTermineMitarbeiter.KalID, " & _
+                                    MyAccessCommandTeilnehmer.Connection = MyAccessConnection
+                                    MyAccessCommandTeilnehmer.CommandText = "SELECT KalenderTermineMitarbeiter.KalID, " & _
                                                                         "KalenderTermineMitarbeiter.MitarbeiterNr, " & _
                                                                         "Mitarb.GoogleCalEmail " & _
                                                                         "FROM KalenderTermineMitarbeiter " & _
                                                                         "INNER JOIN Mitarb ON KalenderTermineMitarbeiter.MitarbeiterNr = Mitarb.Nr" & _
                                                                         " where KalID = @KalID"
-                                    MyAccessConTeilnehmer.Parameters.Add("@KalID", OleDbType.Integer).Value = CLng(EvRow("ID"))
-                                    MyAccessAdapterAccessConTeilnehmer.SelectCommand = MyAccessConTeilnehmer
+                                    MyAccessCommandTeilnehmer.Parameters.Add("@KalID", OleDbType.Integer).Value = CLng(EvRow("ID"))
+                                    MyAccessAdapterAccessConTeilnehmer.SelectCommand = MyAccessCommandTeilnehmer
                                     MyAccessAdapterAccessConTeilnehmer.Fill(MyDataSetAccessConTeilnehmer)
 
                                     ' Summary and description come from the row. A Google summary
@@ -1478,7 +1477,7 @@ Public Class GoogleCalendar
                                     Try
                                         'Inhalt im Google-Kalender updaten
                                         Thread.Sleep(500)
-                                        Dim updatedEvent As [Event] = service.Events.Update(ev, Cal_ID, ev.Id).Execute()
+                                        service.Events.Update(ev, Cal_ID, ev.Id).Execute()
 
                                     Catch ex As Exception
                                         WriteErrorLog(ex.Message & "_" & ex.StackTrace & vbCrLf & "Google_UID : " & ev.Id.ToString & vbCrLf & "Suchbegriff: " & ev.Summary.ToString)
@@ -1510,8 +1509,7 @@ Public Class GoogleCalendar
             MessageBox.Show("Die Google-Anmeldung war nicht erfolgreich. Bitte prüfen Sie ob Sie den korrekten Token für den Google-Account " & Cal_ID & " heruntergeladen haben.")
             WriteErrorLog(ex.Message & "_" & ex.StackTrace)
         Catch ex As Exception
-            Dim x As String = ex.Message
-            If x = "Google.Apis.Requests.RequestError  Not Found [404]  Errors [   Message[Not Found] Location[ - ] Reason[notFound] Domain[global]  ]  " Then
+            If ex.Message = "Google.Apis.Requests.RequestError  Not Found [404]  Errors [   Message[Not Found] Location[ - ] Reason[notFound] Domain[global]  ]  " Then
                 Debug.Print("ex")
 
             End If
@@ -1781,16 +1779,16 @@ Public Class GoogleCalendar
                         End If
                         If Not ev.Summary Is Nothing Then
                             If ev.Summary.Length > 50 Then
-                                MySqlInsertCommand.Parameters.AddWithValue("@Suchbegriff", Mid(ev.Summary.ToString, 1, 50))
+                                MySqlInsertCommand.Parameters.AddWithValue("@Suchbegriff", Mid(ev.Summary, 1, 50))
                             Else
-                                MySqlInsertCommand.Parameters.AddWithValue("@Suchbegriff", ev.Summary.ToString)
+                                MySqlInsertCommand.Parameters.AddWithValue("@Suchbegriff", ev.Summary)
                             End If
 
                         Else
                             MySqlInsertCommand.Parameters.AddWithValue("@Suchbegriff", "")
                         End If
                         If Not ev.Description Is Nothing Then
-                            MySqlInsertCommand.Parameters.AddWithValue("@Beschreibung", ev.Description.ToString)
+                            MySqlInsertCommand.Parameters.AddWithValue("@Beschreibung", ev.Description)
                         Else
                             MySqlInsertCommand.Parameters.AddWithValue("@Beschreibung", "")
                         End If
@@ -1861,15 +1859,15 @@ Public Class GoogleCalendar
                                 End If
                                 If Not ev.Summary Is Nothing Then
                                     If ev.Summary.Length > 50 Then
-                                        EvRow("Suchbegriff") = Mid(ev.Summary.ToString, 1, 50)
+                                        EvRow("Suchbegriff") = Mid(ev.Summary, 1, 50)
                                     Else
-                                        EvRow("Suchbegriff") = ev.Summary.ToString
+                                        EvRow("Suchbegriff") = ev.Summary
                                     End If
                                 Else
                                     EvRow("Suchbegriff") = ""
                                 End If
                                 If Not ev.Description Is Nothing Then
-                                    EvRow("Beschreibung") = ev.Description.ToString
+                                    EvRow("Beschreibung") = ev.Description
                                 Else
                                     EvRow("Beschreibung") = ""
                                 End If
@@ -1924,17 +1922,17 @@ Public Class GoogleCalendar
                                     Dim Beleg As String = ""
 
                                     'Hole Teilnehmer
-                                    Dim MySqlConTeilnehmer As New MySql.Data.MySqlClient.MySqlCommand
+                                    Dim MySqlCommandTeilnehmer As New MySql.Data.MySqlClient.MySqlCommand
                                     Dim MySqlAdapterConTeilnehmer As New MySql.Data.MySqlClient.MySqlDataAdapter
                                     Dim MySqlDataSetConTeilnehmer As New DataSet
-                                    MySqlConTeilnehmer.Connection = MySqlConnection
-                                    MySqlConTeilnehmer.CommandText = "SELECT KalenderTermineMitarbeiter.KalID, KalenderTermineMitarbeiter.MitarbeiterNr, Mitarb.GoogleCalEmail  " & _
+                                    MySqlCommandTeilnehmer.Connection = MySqlConnection
+                                    MySqlCommandTeilnehmer.CommandText = "SELECT KalenderTermineMitarbeiter.KalID, KalenderTermineMitarbeiter.MitarbeiterNr, Mitarb.GoogleCalEmail  " & _
                                                                         "FROM KalenderTermineMitarbeiter " & _
                                                                         "INNER JOIN Mitarb ON KalenderTermineMitarbeiter.MitarbeiterNr = Mitarb.Nr " & _
                                                                         "where KalID = @KalID"
-                                    MySqlConTeilnehmer.Parameters.AddWithValue("@KalID", CLng(EvRow("ID")))
+                                    MySqlCommandTeilnehmer.Parameters.AddWithValue("@KalID", CLng(EvRow("ID")))
 
-                                    MySqlAdapterConTeilnehmer.SelectCommand = MySqlConTeilnehmer
+                                    MySqlAdapterConTeilnehmer.SelectCommand = MySqlCommandTeilnehmer
                                     MySqlAdapterConTeilnehmer.Fill(MySqlDataSetConTeilnehmer)
 
                                     ev.Summary = EvRow("Suchbegriff").ToString
@@ -1964,7 +1962,7 @@ Public Class GoogleCalendar
                                     Try
                                         'Inhalt im Google-Kalender updaten
                                         Thread.Sleep(500)
-                                        Dim updatedEvent As [Event] = service.Events.Update(ev, Cal_ID, ev.Id).Execute()
+                                        service.Events.Update(ev, Cal_ID, ev.Id).Execute()
 
                                     Catch ex As Exception
                                         WriteErrorLog(ex.Message & "_" & ex.StackTrace & vbCrLf & "EventID:" & ev.Id & vbCrLf & "CalID:" & Cal_ID)
