@@ -2,7 +2,7 @@ Imports System.IO
 Imports GoogleCalendar_ServiceMonitor
 
 Public Class ConfigFileTests
-    ' Job 10: ConfigFile on an INI file, through the kernel32 stand-in next to the assembly.
+    ' ConfigFile on an INI file, through the kernel32 stand-in next to the assembly.
     <Fact>
     Public Sub ReadsWritesRemovesSavesAndDeletes()
         Dim folder = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))

@@ -28,7 +28,7 @@ Public Class FormTests
         Assert.True(form.WaitForExit(20000), "the form ends after the message box")
     End Sub
 
-    ' Job 8: token mode signs the account in and stores its refresh token with the employee.
+    ' Token mode signs the account in and stores its refresh token with the employee.
     <Fact>
     Public Sub TokenModeStoresTheRefreshToken()
         ResetDatabase()
@@ -52,7 +52,7 @@ Public Class FormTests
         Assert.Equal(1, Sql("SELECT * FROM Mitarb").Rows.Count)
     End Sub
 
-    ' Job 9: sync mode runs the cycle for each employee with a token and closes its window.
+    ' Sync mode runs the cycle for each employee with a token and closes its window.
     <Fact>
     Public Sub SyncModeSyncsAndCloses()
         ResetDatabase()

@@ -72,7 +72,7 @@ Public Class ServiceTests
         Me.cycle = cycle
     End Sub
 
-    ' Job 2, from Google to PN: new timed and all-day events, a cancelled one, one newer on Google.
+    ' From Google to PN: new timed and all-day events, a cancelled one, one newer on Google.
     <Fact>
     Public Sub GoogleChangesReachPn()
         Dim timed = cycle.RowOf(cycle.NewTimed)
@@ -101,7 +101,7 @@ Public Class ServiceTests
         Assert.Equal("Sync", Appointment(cycle.RowEqual)("GoogleSyncMaster"))
     End Sub
 
-    ' Job 2, from PN to Google: a newer PN row, a new row with attendees, a retired row, a lonely row.
+    ' From PN to Google: a newer PN row, a new row with attendees, a retired row, a lonely row.
     <Fact>
     Public Sub PnChangesReachGoogle()
         Dim events = GoogleEvents(cycle.A)
@@ -125,7 +125,7 @@ Public Class ServiceTests
         Assert.Equal("PN", lonely("GoogleSyncMaster"))
     End Sub
 
-    ' Job 3: the rows retired by Google cancellations are queued after the cycle.
+    ' The rows retired by Google cancellations are queued after the cycle.
     <Fact>
     Public Sub CancelledRowsAreQueued()
         Dim output As New DataSet
@@ -137,7 +137,7 @@ Public Class ServiceTests
         Assert.Equal(1, queued(0)("MitNr"))
     End Sub
 
-    ' Job 4: the progress messages arrive on the pipe, one per line.
+    ' The progress messages arrive on the pipe, one per line.
     <Fact>
     Public Sub ProgressReachesThePipe()
         Dim messages = cycle.Service.Messages()
@@ -147,7 +147,7 @@ Public Class ServiceTests
         Assert.Contains("PN: Es wurden 2 Termin(e) entfernt, 1 Termin(e) editiert und 2 Termin(e) addiert.", messages)
     End Sub
 
-    ' Jobs 1 and 6: start, one cycle and stop stand in the event log.
+    ' Start, one cycle and stop stand in the event log.
     <Fact>
     Public Sub StartCycleAndStopAreLogged()
         Assert.Equal(New String() {"GoogleCalendar_Service wird gestartet", "Starte Sync", "Beende Sync", "GoogleCalendar_Service wird beendet"},
@@ -156,7 +156,7 @@ Public Class ServiceTests
 End Class
 
 Public Class ServiceRunTests
-    ' Job 5: the pause between cycles is the registry value ServiceIntervall, read each cycle.
+    ' The pause between cycles is the registry value ServiceIntervall, read each cycle.
     <Fact>
     Public Sub NextCycleFollowsThePause()
         ResetDatabase()
@@ -193,7 +193,7 @@ Public Class ServiceRunTests
         Assert.Contains(GoogleEvents(ok), Function(e) e("id").ToString() = olgas("GoogleUID").ToString())
     End Sub
 
-    ' Job 1: without hw2000.ini the service stops at start and never syncs.
+    ' Without hw2000.ini the service stops at start and never syncs.
     <Fact>
     Public Sub WithoutIniTheServiceStops()
         Dim ini = Path.Combine(HandwerkDir, "hw2000.ini")
